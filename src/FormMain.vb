@@ -24,6 +24,16 @@ Public Class FormMain
     Private ListenerCancellationSource As Threading.CancellationTokenSource
     Private Listener As Listener
     Private ListenerTask As Threading.Tasks.Task
+    Private Sub Button_Listen_Click(sender As System.Object, e As System.EventArgs)
+        NumericUpDown_Port.Enabled = False
+        Button_Listen.Enabled = False
+        ListenerCancellationSource = New Threading.CancellationTokenSource
+        Listener = New Listener(ListenerCancellationSource.Token, CInt(NumericUpDown_Port.Value))
+        ListenerTask = New Threading.Tasks.Task(AddressOf Listener.Listen, ListenerCancellationSource.Token)
+        ListenerTask.Start()
+        Button_ListenStop.Enabled = True
+        Button_Capture.Enabled = True
+    End Sub
     Private Sub Button_ListenStop_Click(sender As System.Object, e As System.EventArgs) Handles Button_ListenStop.Click
         Button_ListenStop.Enabled = False
         Button_Capture.Enabled = False
@@ -41,6 +51,18 @@ Public Class FormMain
         NumericUpDown_Port.Enabled = True
         Button_Listen.Enabled = True
     End Sub
+    Private Function CreateMimeMatcher() As Func(Of String, Boolean)
+        If CheckBox_MimeRegex.Checked Then
+            ' An invalid pattern throws here.
+            Dim Regex As New Regex(TextBox_Mime.Text, RegexOptions.IgnoreCase)
+            Return Function(s As String) Regex.Match(s).Success
+        Else
+            ' The text is copied into a local, so editing the box after capture starts does not
+            ' change the matcher.
+            Dim [String] As String = TextBox_Mime.Text
+            Return Function(s As String) String.Equals(s, [String], StringComparison.OrdinalIgnoreCase)
+        End If
+    End Function
     Private Sub Button_Capture_Click(sender As System.Object, e As System.EventArgs) Handles Button_Capture.Click
         ' Capture is enabled only while a listener exists.
         If Listener Is Nothing Then Throw New InvalidOperationException
@@ -48,17 +70,9 @@ Public Class FormMain
         TextBox_Mime.Enabled = False
         CheckBox_MimeRegex.Enabled = False
         Try
-            If CheckBox_MimeRegex.Checked Then
-                ' An invalid pattern throws here. The Catch below then re-enables the inputs so
-                ' the user can correct it.
-                Dim Regex As New Regex(TextBox_Mime.Text, RegexOptions.IgnoreCase)
-                Listener.SetMimeMatcher(Function(s As String) Regex.Match(s).Success)
-            Else
-                ' The text is copied into a local, so editing the box after capture starts does
-                ' not change the matcher.
-                Dim [String] As String = TextBox_Mime.Text
-                Listener.SetMimeMatcher(Function(s As String) String.Equals(s, [String], StringComparison.OrdinalIgnoreCase))
-            End If
+            ' An invalid pattern throws here. The Catch below then re-enables the inputs so the
+            ' user can correct it.
+            Listener.SetMimeMatcher(CreateMimeMatcher())
         Catch ex As Exception
             GUI.ExceptionHandler.WriteError(ex)
             Button_Capture.Enabled = True
@@ -109,6 +123,26 @@ Public Class FormMain
     Private DownloaderCancellationSource As Threading.CancellationTokenSource
     Private Downloader As Downloader
     Private DownloaderTask As Threading.Tasks.Task
+    Private Sub Button_Download_Click(sender As System.Object, e As System.EventArgs)
+        Dim MimeMatcher As Func(Of String, Boolean)
+        Try
+            MimeMatcher = CreateMimeMatcher()
+        Catch ex As Exception
+            GUI.ExceptionHandler.WriteError(ex)
+            Return
+        End Try
+        DownloaderCancellationSource = New Threading.CancellationTokenSource
+        Try
+            Downloader = New Downloader(DownloaderCancellationSource.Token, TextBox_Header.Text, MimeMatcher, FileSelectBox_File.Path)
+        Catch ex As Exception
+            MessageDialog.Show("HttpRequestHeaderSyntaxError")
+            Return
+        End Try
+        DownloaderTask = New Threading.Tasks.Task(AddressOf Downloader.Run, DownloaderCancellationSource.Token)
+        DownloaderTask.Start()
+        Button_Download.Enabled = False
+        Button_DownloadStop.Enabled = True
+    End Sub
     Private Sub Button_DownloadStop_Click(sender As System.Object, e As System.EventArgs) Handles Button_DownloadStop.Click
         Button_DownloadStop.Enabled = False
         Try
@@ -128,6 +162,19 @@ Public Class FormMain
     Private VerifyerCancellationSource As Threading.CancellationTokenSource
     Private Verifyer As Verifyer
     Private VerifyerTask As Threading.Tasks.Task
+    Private Sub Button_Verify_Click(sender As System.Object, e As System.EventArgs)
+        VerifyerCancellationSource = New Threading.CancellationTokenSource
+        Try
+            Verifyer = New Verifyer(VerifyerCancellationSource.Token, TextBox_Header.Text, FileSelectBox_File.Path)
+        Catch ex As Exception
+            MessageDialog.Show("HttpRequestHeaderSyntaxError")
+            Return
+        End Try
+        VerifyerTask = New Threading.Tasks.Task(AddressOf Verifyer.Run, VerifyerCancellationSource.Token)
+        VerifyerTask.Start()
+        Button_Verify.Enabled = False
+        Button_VerifyStop.Enabled = True
+    End Sub
     Private Sub Button_VerifyStop_Click(sender As System.Object, e As System.EventArgs) Handles Button_VerifyStop.Click
         Button_VerifyStop.Enabled = False
         Try
