@@ -98,6 +98,7 @@ Public Class Http
         End If
 
         ' Receive may return fewer bytes than asked for, so keep reading until Length is filled.
+        ' It returns none once the peer has closed, and then the rest will never come.
         Do While Length > 0
             Dim SocketError As SocketError = SocketError.Success
             Dim rcv As Integer = s.Receive(Buffer, Offset, Length, 0, SocketError)
@@ -108,6 +109,7 @@ Public Class Http
                 Case Else
                     Throw New ProtocolViolationException
             End Select
+            If rcv = 0 Then Throw New ProtocolViolationException
 
             Offset += rcv
             Length -= rcv

@@ -109,6 +109,12 @@ Public Class HttpSocketTests
 
         Sender.Send(Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf))
         Assert.Equal(200, h.ReadResponseHeader().StatusCode)
+
+        ' A peer that closes before the whole body has come ends the read instead of hanging it.
+        Sender.Send(Encoding.ASCII.GetBytes("01234"))
+        Sender.Shutdown(SocketShutdown.Send)
+        Dim Reading = Threading.Tasks.Task.Run(Sub() h.Read(Body, 0, 10))
+        Assert.IsType(Of ProtocolViolationException)(Assert.Throws(Of AggregateException)(Function() Reading.Wait(10000)).InnerException)
         Sender.Dispose()
     End Sub
 
