@@ -41,13 +41,15 @@ Public Class DnsCache
             HostEntry = Dns.GetHostEntry(HostName)
         Catch ex As Exception
             Stop
+            Throw
         End Try
         Dim AddressList = HostEntry.AddressList
         If AddressList.Length < 1 Then
             Throw New InvalidOperationException()
         End If
-        ' Only the first address returned is used and cached.
-        Dim Address = AddressList(0)
+        ' Only the first IPv4 address returned is used and cached, since the callers' sockets are
+        ' IPv4. With none, First throws InvalidOperationException.
+        Dim Address = AddressList.First(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork)
         SyncLock Cache
             If Cache.ContainsKey(HostName) Then
                 Cache(HostName) = Address

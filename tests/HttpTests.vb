@@ -71,6 +71,9 @@ Public Class HttpHeaderTests
     Public Sub DnsCacheSplitsPortAndDefaultsTo80()
         Assert.Equal(New IPEndPoint(IPAddress.Loopback, 8080), DnsCache.DomainEndPointToIPEndPoint("127.0.0.1:8080"))
         Assert.Equal(New IPEndPoint(IPAddress.Loopback, 80), DnsCache.DomainEndPointToIPEndPoint("127.0.0.1"))
+        ' A name that does not resolve gives the resolver's own error. An empty label fails before
+        ' any query is sent.
+        Assert.Throws(Of SocketException)(Function() DnsCache.DomainEndPointToIPEndPoint("a..b"))
     End Sub
 End Class
 
