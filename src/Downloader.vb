@@ -31,6 +31,8 @@ Public Class Downloader
 
     Dim Timeout As Integer = 60000
     Public Sub Run()
+        ' Declared outside Try so that Finally closes the connection on every path.
+        Dim sock As Socket = Nothing
         Try
             Dim Host = RequestHeader.TryGetHost
             If Host = "" Then
@@ -38,7 +40,7 @@ Public Class Downloader
             End If
             Dim ep = DnsCache.DomainEndPointToIPEndPoint(Host)
             ' InterNetwork only, so the resolved endpoint must be IPv4.
-            Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            sock = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             sock.ReceiveTimeout = Timeout
             sock.SendTimeout = Timeout
             sock.Connect(ep)
@@ -66,6 +68,8 @@ Public Class Downloader
         Catch ex As TaskCanceledException
         Catch ex As Exception
             UiCaller.ShowError("Failure", ExceptionInfo.GetExceptionInfo(ex))
+        Finally
+            If sock IsNot Nothing Then sock.Dispose()
         End Try
 
     End Sub

@@ -35,6 +35,9 @@ Public Class Verifyer
     End Sub
 
     Public Sub Run()
+        ' Declared outside Try so that Finally closes a connection left open by a Return or an
+        ' exception.
+        Dim ServerSocket As Socket = Nothing
         Try
 
             Dim Host = RequestHeader.TryGetHost
@@ -44,7 +47,6 @@ Public Class Verifyer
 
             Dim TargetEndPoint = DnsCache.DomainEndPointToIPEndPoint(Host)
 
-            Dim ServerSocket As Socket = Nothing
             Dim ServerHttp As Http = Nothing
 
 
@@ -171,6 +173,8 @@ Public Class Verifyer
         Catch ex As TaskCanceledException
         Catch ex As Exception
             UiCaller.ShowError("Failure", ExceptionInfo.GetExceptionInfo(ex))
+        Finally
+            If ServerSocket IsNot Nothing Then ServerSocket.Dispose()
         End Try
     End Sub
 End Class
