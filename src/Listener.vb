@@ -26,7 +26,13 @@ Public Class Listener
     Sub Listen()
         ' Bound to loopback, so only local clients can connect.
         Dim Listener As New TcpListener(Net.IPAddress.Loopback, Port)
-        Listener.Start()
+        ' A port taken by another program is reported, as nothing will listen on it.
+        Try
+            Listener.Start()
+        Catch ex As SocketException
+            UiCaller.ShowError("Failure", Firefly.ExceptionInfo.GetExceptionInfo(ex))
+            Return
+        End Try
         Try
             Do
                 If Cancellation.IsCancellationRequested Then Exit Try
@@ -39,11 +45,16 @@ Public Class Listener
                     Threading.Thread.Sleep(100)
                 Loop
 
-                Dim Socket As Socket = Listener.AcceptSocket()
-                Dim WebProxy As New WebProxy(Cancellation, Socket, MimeMatcher)
-                ' Each connection runs on its own task with the same cancellation token.
-                Dim t As New Threading.Tasks.Task(AddressOf WebProxy.SafeRun, Cancellation)
-                t.Start()
+                ' A connection that fails while it is accepted, such as one the client resets,
+                ' ends only itself; the loop goes on listening.
+                Try
+                    Dim Socket As Socket = Listener.AcceptSocket()
+                    Dim WebProxy As New WebProxy(Cancellation, Socket, MimeMatcher)
+                    ' Each connection runs on its own task with the same cancellation token.
+                    Dim t As New Threading.Tasks.Task(AddressOf WebProxy.SafeRun, Cancellation)
+                    t.Start()
+                Catch ex As SocketException
+                End Try
             Loop
         Catch
         Finally

@@ -53,6 +53,15 @@ Public Class FormMainTests
             Assert.True(w.Get(Function(f) f.Button_Listen.Enabled))
             Assert.False(Window.PortInUse(Port))
         End Using
+
+        ' A port that another program holds is reported.
+        Dim Taken As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Taken.Start()
+        w.Set(Sub(f) f.NumericUpDown_Port.Value = CType(Taken.LocalEndpoint, Net.IPEndPoint).Port)
+        w.Click(Function(f) f.Button_Listen)
+        Assert.StartsWith("Failure", w.Message())
+        StopListening()
+        Taken.Stop()
     End Sub
 
     <Fact>
