@@ -59,8 +59,8 @@ Public Class FormMain
         Else
             ' The text is copied into a local, so editing the box after capture starts does not
             ' change the matcher.
-            Dim [String] As String = TextBox_Mime.Text
-            Return Function(s As String) String.Equals(s, [String], StringComparison.OrdinalIgnoreCase)
+            Dim Mime As String = TextBox_Mime.Text
+            Return Function(s As String) String.Equals(s, Mime, StringComparison.OrdinalIgnoreCase)
         End If
     End Function
     Private Sub Button_Capture_Click(sender As System.Object, e As System.EventArgs) Handles Button_Capture.Click
