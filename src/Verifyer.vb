@@ -146,7 +146,7 @@ Public Class Verifyer
             If ErrorRange.Count > 0 Then
                 ' Parts were visited in ascending order, so touching ranges are merged. For
                 ' example, 0-1023 and 1024-2047 become 0-2047.
-                Dim dErrorRange As New List(Of RangeInt64)
+                Dim MergedErrorRange As New List(Of RangeInt64)
 
                 Dim Last As RangeInt64 = Nothing
                 For Each Item In ErrorRange
@@ -155,15 +155,15 @@ Public Class Verifyer
                             Last.Upper = Item.Upper
                             Continue For
                         Else
-                            dErrorRange.Add(Last)
+                            MergedErrorRange.Add(Last)
                         End If
                     End If
                     Last = Item
                 Next
                 If Last IsNot Nothing Then
-                    dErrorRange.Add(Last)
+                    MergedErrorRange.Add(Last)
                 End If
-                UiCaller.ShowError("ErrorAt", String.Join(TextEncoding.ControlChars.CrLf.ToString, dErrorRange.Select(
+                UiCaller.ShowError("ErrorAt", String.Join(TextEncoding.ControlChars.CrLf.ToString, MergedErrorRange.Select(
                     Function(r As RangeInt64) As String
                         Return Formats("{0}-{1}", r.Lower, r.Upper)
                     End Function).ToArray))
