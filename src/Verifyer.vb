@@ -80,7 +80,7 @@ Public Class Verifyer
                     RangeLength = Min(PartSize, Length - RangeOffset)
                     ' Only the first BufferSize bytes of each part are fetched and compared. A
                     ' mismatch marks the whole part in error.
-                    BufferSize = Min(CLng(WindowSize), RangeLength)
+                    BufferSize = Min(WindowSize, RangeLength)
 
                     Dim Range As New RangeInt64(RangeOffset, RangeOffset + RangeLength - 1)
                     Dim Read As New RangeInt64(RangeOffset, RangeOffset + BufferSize - 1)
